@@ -289,8 +289,8 @@ Partial Public Class Canvas
                 ' = 266.7 overflows.
                 thisHit.strength = midiValue * circleSizeModifier
                 thisHit.color = CurrentColor
-                ' The loop is inclusive, so CirclesPerHit = 10 makes 11 circles.
-                For i = 0 To circlesPerHit
+                ' Each hit makes CirclesPerHit circles.
+                For i = 1 To circlesPerHit
                     Select Case midiChannel
                         Case midiInputA
                             thisHit.channel = 1
@@ -499,6 +499,53 @@ Partial Public Class Canvas
         Next
     End Sub
 
+    Private Function handleMidi(ByVal hit As hitData) As hitData
+        ' The circle starts at a random point of its channel's lane, the quarter of the width
+        ' that AddHitCircles flashes.
+        Dim laneWidth As Int32 = builtImage.Width / 4
+        Dim start As New Point((hit.channel - 1) * laneWidth + RandomClass.Next(laneWidth), RandomClass.Next(builtImage.Height))
+        ' The render loop draws at spawnProgress * rect.Location - spawnOffset *
+        ' (1 - spawnProgress), so the start is stored negated.
+        hit.spawnOffset = New Point(-start.X, -start.Y)
+        hit.spawnProgress = 0
+        ' RecieveMidi hands the same hit back for each circle, so the last circle's end is cleared.
+        hit.rect = Rectangle.Empty
+        If Not usePaintingMode Then
+            hit.rect.Location = New Point(RandomClass.Next(builtImage.Width), RandomClass.Next(builtImage.Height))
+        Else
+            ' Past a layer's last point the next layer begins.
+            Do While imageIndex < imagePoints.Count AndAlso currentLine >= imagePoints(imageIndex).Count
+                imageIndex = imageIndex + 1
+                currentLine = 0
+            Loop
+            ' After the last layer the circle gets no end, so RecieveMidi drops it.
+            If imageIndex < imagePoints.Count Then
+                hit.rect.Location = imagePoints(imageIndex)(currentLine).location
+                hit.color = imagePoints(imageIndex)(currentLine).clr
+                currentLine = currentLine + 1
+            End If
+        End If
+        Return hit
+    End Function
+
+    Private Function analyzeImage(ByVal image As Bitmap) As List(Of imageData)
+        Dim points As New List(Of imageData)
+        ' Samples the centre of each GridSize square, row by row from the top.
+        For y As Int32 = gridSize \ 2 To image.Height - 1 Step gridSize
+            For x As Int32 = gridSize \ 2 To image.Width - 1 Step gridSize
+                Dim pixel As Color = image.GetPixel(x, y)
+                ' Brightness is the mean of R, G and B. CInt keeps the Byte sum from overflowing.
+                If (CInt(pixel.R) + pixel.G + pixel.B) / 3 > brightnessThreshold Then
+                    Dim point As imageData
+                    point.location = New Point(x, y)
+                    point.clr = pixel
+                    points.Add(point)
+                End If
+            Next
+        Next
+        Return points
+    End Function
+
     Private Structure hitData
         Public born As Double
         Public note As Byte
@@ -552,9 +599,11 @@ Partial Public Class Canvas
             Dim oWidth As Int32 = theFrame.GetWidth
             Dim oHeight As Int32 = theFrame.GetHeight
             Dim oRowbytes As Int32 = theFrame.GetRowBytes
-            ' GDI+ 32bppArgb is stored in memory as B, G, R, A, which matches bmdFormat8BitBGRA,
-            ' so the bytes copy over unchanged.
-            Dim OPF As Imaging.PixelFormat = Imaging.PixelFormat.Format32bppArgb
+            ' GDI+ 32bppPArgb is stored in memory as B, G, R, A, which matches bmdFormat8BitBGRA,
+            ' so the bytes copy over unchanged. Premultiplied, its colour is the picture over
+            ' black. Mono's GDI+ draws it straight into the pinned buffer, where it keeps
+            ' 32bppArgb in a buffer of its own until the bitmap is locked.
+            Dim OPF As Imaging.PixelFormat = Imaging.PixelFormat.Format32bppPArgb
             ' VB array bounds are inclusive, so each buffer holds height * rowbytes + 1 bytes.
             Dim localBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
             Dim tBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
