@@ -266,9 +266,10 @@ Partial Public Class Canvas
             OpenDmx.Set_DMX(index, dmx)
             If section = 0 Then
                 If midiChannel = midiAdvancementTrigger Then
-                    ' In a single-line If, the statement after the colon belongs to the Else part,
-                    ' so bDeadZone is set only when moving to section 2.
-                    If useTextMode Then section = 1 Else section = 2 : bDeadZone = True
+                    If useTextMode Then section = 1 Else section = 2
+                    ' The trigger starts the dead zone, so a hit that comes with it shows no word.
+                    bDeadZone = True
+                    DeadZoneReset = deadZoneTime
                 End If
             ElseIf section = 1 Then
                 ' Each hit outside the dead zone advances one word. The dead zone lasts
@@ -414,15 +415,14 @@ Partial Public Class Canvas
                                 Dim fS As Int32 = 100000
                                 Dim size As Int32 = 300
                                 ' fS starts high to force at least one measurement. Size drops by
-                                ' 10 after each measurement, so the drawn size is 10 below the
-                                ' last one measured. If a word fits at 250, it is drawn at 240. A
-                                ' size that reaches 0 makes Font throw, and that frame is skipped
-                                ' by the Catch.
+                                ' 10 after each measurement, so the word is drawn 10 above, at the
+                                ' last size measured, the largest that fits. A size that reaches 0
+                                ' makes Font throw, and that frame is skipped by the Catch.
                                 Do While fS >= builtImage.Width * 0.95
                                     fS = gr.MeasureString(buildText(textIndex), New Font(fontName, size), 10000, centeredString).Width
                                     size = size - 10
                                 Loop
-                                If textIndex < buildText.Length Then gr.DrawString(buildText(textIndex), New Font(fontName, size), Brushes.White, New Rectangle(0, 20, builtImage.Width, builtImage.Height), centeredString)
+                                If textIndex < buildText.Length Then gr.DrawString(buildText(textIndex), New Font(fontName, size + 10), Brushes.White, New Rectangle(0, 20, builtImage.Width, builtImage.Height), centeredString)
                             End If
                         Case 2
                             ' Finished circles are painted into mergedImage so they persist
@@ -644,6 +644,7 @@ Partial Public Class Canvas
     End Sub
 
     Private Sub Canvas_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+        If Not generateMouseHits Then Exit Sub
         If e.Button = Windows.Forms.MouseButtons.Left Then
             Dim v As Int32 = RandomClass.Next(50, 127)
             Select Case RandomClass.Next(0, 4)

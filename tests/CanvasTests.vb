@@ -1,5 +1,6 @@
 ' One test a job of shared/JOBS.md, each through Canvas as Canvas.Main starts it.
 Imports System.IO
+Imports System.Drawing.Text
 Imports System.Threading
 
 Public Class CanvasTests
@@ -58,6 +59,45 @@ Public Class CanvasTests
     End Sub
 
     <Fact>
+    Public Sub DemoModeOnlyFlashesUntilTheTriggerStartsTheDeadZone()
+        File.WriteAllText(Harness.Beside("words.txt"), "one two")
+        Using h As New Harness("UseDemoMode=True", "UseTextMode=True", "TextFile=words.txt", "DeadZoneTime=3")
+            h.Hit(36)
+            Assert.Equal(0, h.Field("section"))
+            Assert.Equal(0, h.Field("midiHits").Count)
+            h.Hit(49)
+            h.Hit(36)
+            Assert.Equal(1, h.Field("section"))
+            Assert.Equal(-1, h.Field("textIndex"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextModeShowsAWordAHitAtTheLargestSizeThatFitsThenCircles()
+        File.WriteAllText(Harness.Beside("words.txt"), "I am")
+        Using h As New Harness("UseTextMode=True", "TextFile=words.txt", "DeadZoneTime=3", "OutputWidth=400", "OutputHeight=486")
+            h.Hit(36)
+            h.Hit(38)
+            Assert.Equal(0, h.Field("textIndex"))
+            ' "I" fits at 300, the first size measured, so it is drawn at 300.
+            Dim expected As New Bitmap(400, 486)
+            Using g As Graphics = Graphics.FromImage(expected)
+                g.TextRenderingHint = TextRenderingHint.AntiAlias
+                Dim centred As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center, .FormatFlags = StringFormatFlags.NoWrap}
+                g.DrawString("I", New Font("DejaVu Sans", 300), Brushes.White, New Rectangle(0, 20, 400, 486), centred)
+            End Using
+            Dim top As Int32 = Harness.Lit(expected).Min(Function(p) p.Y)
+            Assert.True(h.WaitFor(Function() Math.Abs(Harness.Lit(h.Picture("builtImage")).DefaultIfEmpty().Min(Function(p) p.Y) - top) <= 2))
+            Assert.True(h.WaitFor(Function() Not h.Field("bDeadZone")))
+            h.Hit(36)
+            Assert.Equal(1, h.Field("textIndex"))
+            Assert.True(h.WaitFor(Function() Not h.Field("bDeadZone")))
+            h.Hit(36)
+            Assert.Equal(2, h.Field("section"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CirclesFlyFromTheirLaneAndStayInThePicture()
         Using h As New Harness()
             h.Hit(46)
@@ -105,6 +145,16 @@ Public Class CanvasTests
         Using h As New Harness("AutoBuild=True")
             Assert.True(h.WaitFor(Function() Harness.Lit(h.Picture("mergedImage")).Count > 0))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub MouseClicksMakeHitsOnlyWhenGenerateMouseHitsIsOn()
+        For Each setting As Boolean In {False, True}
+            Using h As New Harness("GenerateMouseHits=" & setting)
+                GetType(Form).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(h.Canvas, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+                Assert.Equal(setting, h.Field("midiHits").Count > 0)
+            End Using
+        Next
     End Sub
 
     <Fact>
