@@ -112,6 +112,7 @@ CirclesPerHit=3"
 
     ' The workers loop until the process ends, each on a thread of the pool, which Mono widens by
     ' one thread in half a second; the test notes their threads to end them with its Canvas.
+    ' Mono's BackgroundWorker keeps its DoWork handlers in a field of that name.
     Private Sub Watch(ByVal name As String)
         Dim worker As Object = GetType(Canvas).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Canvas)
         Dim handlers As FieldInfo = GetType(ComponentModel.BackgroundWorker).GetField("DoWork", BindingFlags.NonPublic Or BindingFlags.Instance)
