@@ -32,6 +32,10 @@ Partial Class Canvas
         '
         Me.AutoFill.Interval = 200
         '
+        'clearDMXWorker
+        '
+        Me.clearDMXWorker.WorkerSupportsCancellation = True
+        '
         'Canvas
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)

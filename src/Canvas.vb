@@ -244,24 +244,26 @@ Partial Public Class Canvas
     Sub RecieveMidi(ByRef Channel As Byte, ByRef Status As Byte, ByRef midiChannel As Byte, ByRef midiValue As Byte, ByRef Data3 As Byte) Handles Inst.Receive
         ' A zero value is ignored, so only non-zero velocities count as hits.
         If midiValue > 0 Then
-            ' Makes the DMX worker hold full brightness for 100 ms before dropping back to
-            ' preheat.
-            bWait = True
-            ' The first matching case wins, so inputs sharing a number only reach the first.
-            Select Case midiChannel
-                Case midiInputA
-                    bHitA = True
-                    dmx(dmxOutputA) = 255
-                Case midiInputB
-                    bHitB = True
-                    dmx(dmxOutputB) = 255
-                Case midiInputC
-                    bHitC = True
-                    dmx(dmxOutputC) = 255
-                Case midiInputD
-                    bHitD = True
-                    dmx(dmxOutputD) = 255
-            End Select
+            SyncLock dmx
+                ' Makes the DMX worker hold full brightness for 100 ms before dropping back to
+                ' preheat.
+                bWait = True
+                ' The first matching case wins, so inputs sharing a number only reach the first.
+                Select Case midiChannel
+                    Case midiInputA
+                        bHitA = True
+                        dmx(dmxOutputA) = 255
+                    Case midiInputB
+                        bHitB = True
+                        dmx(dmxOutputB) = 255
+                    Case midiInputC
+                        bHitC = True
+                        dmx(dmxOutputC) = 255
+                    Case midiInputD
+                        bHitD = True
+                        dmx(dmxOutputD) = 255
+                End Select
+            End SyncLock
             Dim index As Integer = 0
             OpenDmx.Set_DMX(index, dmx)
             If section = 0 Then
@@ -306,8 +308,11 @@ Partial Public Class Canvas
                             thisHit.channel = 4
                             thisHit = handleMidi(thisHit)
                     End Select
-                    ' Only hits whose rect.X ends up positive are kept.
-                    If thisHit.rect.X > 0 Then midiHits.Add(thisHit)
+                    ' Only hits whose rect.X ends up positive are kept. The render loop walks
+                    ' and culls midiHits under the builtImage lock.
+                    SyncLock builtImage
+                        If thisHit.rect.X > 0 Then midiHits.Add(thisHit)
+                    End SyncLock
                 Next
             End If
         End If
@@ -334,24 +339,32 @@ Partial Public Class Canvas
     Private Sub clearDMXWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles clearDMXWorker.DoWork
         Do
             Try
-                ' The sleep happens only once per hit. Otherwise the loop rewrites preheat levels
+                ' The sleep happens once per hit, and the flag is cleared before it so that a hit
+                ' during it gets a sleep of its own. Otherwise the loop rewrites preheat levels
                 ' without pausing.
                 If bWait Then
-                    Thread.Sleep(100)
                     bWait = False
+                    Thread.Sleep(100)
                 End If
-                ' Preheat is a 0..1 fraction of full. 0.2 gives 51, and 0.5 gives 128 because
-                ' CByte rounds half to even. Values above 1 overflow and are swallowed by the
-                ' Catch.
-                dmx(dmxOutputA) = CByte(255 * preHeat)
-                dmx(dmxOutputB) = CByte(255 * preHeat)
-                dmx(dmxOutputC) = CByte(255 * preHeat)
-                dmx(dmxOutputD) = CByte(255 * preHeat)
+                ' RecieveMidi sets bWait and full brightness under the same lock, so a hit after
+                ' the check above is not overwritten.
+                SyncLock dmx
+                    If Not bWait Then
+                        ' Preheat is a 0..1 fraction of full. 0.2 gives 51, and 0.5 gives 128
+                        ' because CByte rounds half to even. Values above 1 overflow and are
+                        ' swallowed by the Catch.
+                        dmx(dmxOutputA) = CByte(255 * preHeat)
+                        dmx(dmxOutputB) = CByte(255 * preHeat)
+                        dmx(dmxOutputC) = CByte(255 * preHeat)
+                        dmx(dmxOutputD) = CByte(255 * preHeat)
+                    End If
+                End SyncLock
                 Dim index As Integer = 0
                 OpenDmx.Set_DMX(index, dmx)
             Catch
             End Try
-        Loop
+            ' Canvas_Disposed cancels the worker when it closes the DMX output.
+        Loop Until clearDMXWorker.CancellationPending
     End Sub
 
     Private Sub buildGraphicsWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles buildGraphicsWorker.DoWork
@@ -364,6 +377,8 @@ Partial Public Class Canvas
                 deckLink.Next(tmpDevice)
                 InitDecklinkOutput(tmpDevice)
             Catch
+                ' Without a card there is no output to update each frame.
+                decklinkOutput = False
                 MsgBox("An error has occured with your decklink card, please ensure it's properly installed")
             End Try
         End If
@@ -388,7 +403,9 @@ Partial Public Class Canvas
                     gr.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
                     If count > 0 Then
                         count = count - 1
-                        gr.DrawString("Press Alt + F4 to end", New Font("Arial", 30), Brushes.White, New Rectangle(0, 0, builtImage.Width, builtImage.Height), centeredString)
+                        Using hintFont As New Font("Arial", 30)
+                            gr.DrawString("Press Alt + F4 to end", hintFont, Brushes.White, New Rectangle(0, 0, builtImage.Width, builtImage.Height), centeredString)
+                        End Using
                     End If
                     ' The lanes start at 0, 1/4, 1/2 and 3/4 of the width. Flags are cleared after
                     ' drawing, so a flash lasts one frame.
@@ -419,10 +436,14 @@ Partial Public Class Canvas
                                 ' last size measured, the largest that fits. A size that reaches 0
                                 ' makes Font throw, and that frame is skipped by the Catch.
                                 Do While fS >= builtImage.Width * 0.95
-                                    fS = gr.MeasureString(buildText(textIndex), New Font(fontName, size), 10000, centeredString).Width
+                                    Using measureFont As New Font(fontName, size)
+                                        fS = gr.MeasureString(buildText(textIndex), measureFont, 10000, centeredString).Width
+                                    End Using
                                     size = size - 10
                                 Loop
-                                If textIndex < buildText.Length Then gr.DrawString(buildText(textIndex), New Font(fontName, size + 10), Brushes.White, New Rectangle(0, 20, builtImage.Width, builtImage.Height), centeredString)
+                                Using wordFont As New Font(fontName, size + 10)
+                                    If textIndex < buildText.Length Then gr.DrawString(buildText(textIndex), wordFont, Brushes.White, New Rectangle(0, 20, builtImage.Width, builtImage.Height), centeredString)
+                                End Using
                             End If
                         Case 2
                             ' Finished circles are painted into mergedImage so they persist
@@ -445,7 +466,9 @@ Partial Public Class Canvas
                                 Dim c As Color = Color.FromArgb(cR, cG, cB)
                                 ' Position moves from the origin toward rect.Location, and the
                                 ' half-size is subtracted to centre the ellipse.
-                                gr.FillEllipse(New SolidBrush(c), New Rectangle(New Point(hit.spawnProgress * hit.rect.Location.X, hit.spawnProgress * hit.rect.Location.Y) - offset - bodyOffset, strength))
+                                Using brush As New SolidBrush(c)
+                                    gr.FillEllipse(brush, New Rectangle(New Point(hit.spawnProgress * hit.rect.Location.X, hit.spawnProgress * hit.rect.Location.Y) - offset - bodyOffset, strength))
+                                End Using
                                 ' Progress is forced to exactly 1 because cullCircles bakes a
                                 ' circle only when progress equals 1. From 0 it takes 13 frames:
                                 ' 0.08 steps reach 0.88, then 0.96, then 1.
@@ -471,7 +494,9 @@ Partial Public Class Canvas
                 ' animated frame.
                 Dim strength As New Size((midiHits(i).strength / 5) + (1 * (1 - midiHits(i).spawnProgress)), (midiHits(i).strength / 5) + (1 * (1 - midiHits(i).spawnProgress)))
                 Dim bodyOffset As New Point(strength.Width / 2, strength.Height / 2)
-                mergedGraphics.FillEllipse(New SolidBrush(midiHits(i).color), New Rectangle(New Point(midiHits(i).rect.Location.X, midiHits(i).rect.Location.Y) - bodyOffset, strength))
+                Using brush As New SolidBrush(midiHits(i).color)
+                    mergedGraphics.FillEllipse(brush, New Rectangle(New Point(midiHits(i).rect.Location.X, midiHits(i).rect.Location.Y) - bodyOffset, strength))
+                End Using
             End If
         Next
         ' Removal runs backwards so the indices still to be visited stay valid.
@@ -608,7 +633,7 @@ Partial Public Class Canvas
             Dim localBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
             Dim tBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
             ' The buffer is pinned so the Bitmap below can wrap its address. Both handles must be
-            ' freed before leaving.
+            ' freed before leaving, after the Bitmap and its Graphics are disposed.
             Dim handle As GCHandle = GCHandle.Alloc(localBytes, GCHandleType.Pinned)
             Dim ptrBitmap As IntPtr = New IntPtr
             Dim bitsHandle As GCHandle = GCHandle.Alloc(tBytes, GCHandleType.Pinned)
@@ -622,6 +647,8 @@ Partial Public Class Canvas
             tr.DrawImage(builtImage, New Rectangle(0, 0, 720, 486))
             theFrame.GetBytes(ptrBits)
             Marshal.Copy(localBytes, 0, ptrBits, tBytes.Length - 1)
+            tr.Dispose()
+            testBitmap.Dispose()
             handle.Free()
             bitsHandle.Free()
         End SyncLock

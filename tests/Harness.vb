@@ -110,8 +110,9 @@ CirclesPerHit=3"
         Next
     End Sub
 
-    ' The workers loop until the process ends, each on a thread of the pool, which Mono widens by
-    ' one thread in half a second; the test notes their threads to end them with its Canvas.
+    ' The render worker loops until the process ends, each worker on a thread of the pool, which
+    ' Mono widens by one thread in half a second; the test notes their threads to end them with
+    ' its Canvas.
     ' Mono's BackgroundWorker keeps its DoWork handlers in a field of that name.
     Private Sub Watch(ByVal name As String)
         Dim worker As Object = GetType(Canvas).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Canvas)
@@ -121,7 +122,14 @@ CirclesPerHit=3"
                                                                             SyncLock workers
                                                                                 workers.Add(Threading.Thread.CurrentThread)
                                                                             End SyncLock
-                                                                            work(sender, e)
+                                                                            Try
+                                                                                work(sender, e)
+                                                                            Finally
+                                                                                ' A worker that ends by itself goes back to the pool.
+                                                                                SyncLock workers
+                                                                                    workers.Remove(Threading.Thread.CurrentThread)
+                                                                                End SyncLock
+                                                                            End Try
                                                                         End Sub))
     End Sub
 
