@@ -241,7 +241,7 @@ Partial Public Class Canvas
         Return AppDomain.CurrentDomain.BaseDirectory()
     End Function
 
-    Sub RecieveMidi(ByRef Channel As Byte, ByRef Status As Byte, ByRef midiChannel As Byte, ByRef midiValue As Byte, ByRef Data3 As Byte) Handles Inst.Receive
+    Sub RecieveMidi(ByRef Channel As Byte, ByRef Status As Byte, ByRef midiNote As Byte, ByRef midiValue As Byte, ByRef Data3 As Byte) Handles Inst.Receive
         ' A zero value is ignored, so only non-zero velocities count as hits.
         If midiValue > 0 Then
             SyncLock dmx
@@ -249,7 +249,7 @@ Partial Public Class Canvas
                 ' preheat.
                 bWait = True
                 ' The first matching case wins, so inputs sharing a number only reach the first.
-                Select Case midiChannel
+                Select Case midiNote
                     Case midiInputA
                         bHitA = True
                         dmx(dmxOutputA) = 255
@@ -267,7 +267,7 @@ Partial Public Class Canvas
             Dim index As Integer = 0
             OpenDmx.Set_DMX(index, dmx)
             If section = 0 Then
-                If midiChannel = midiAdvancementTrigger Then
+                If midiNote = midiAdvancementTrigger Then
                     If useTextMode Then section = 1 Else section = 2
                     ' The trigger starts the dead zone, so a hit that comes with it shows no word.
                     bDeadZone = True
@@ -286,7 +286,7 @@ Partial Public Class Canvas
             Else
                 Dim thisHit As hitData
                 thisHit.born = DateTime.Now.Ticks
-                thisHit.note = midiChannel
+                thisHit.note = midiNote
                 ' strength is a Byte, so velocity times CircleSizeModifier must stay at or below
                 ' 255 or the conversion throws. For example, 127 * 2 = 254 is fine, but 127 * 2.1
                 ' = 266.7 overflows.
@@ -294,7 +294,7 @@ Partial Public Class Canvas
                 thisHit.color = CurrentColor
                 ' Each hit makes CirclesPerHit circles.
                 For i = 1 To circlesPerHit
-                    Select Case midiChannel
+                    Select Case midiNote
                         Case midiInputA
                             thisHit.channel = 1
                             thisHit = handleMidi(thisHit)
@@ -429,15 +429,16 @@ Partial Public Class Canvas
                         Case 0
                         Case 1
                             If textIndex >= 0 Then
-                                Dim fS As Int32 = 100000
+                                Dim textWidth As Int32 = 100000
                                 Dim size As Int32 = 300
-                                ' fS starts high to force at least one measurement. Size drops by
-                                ' 10 after each measurement, so the word is drawn 10 above, at the
-                                ' last size measured, the largest that fits. A size that reaches 0
-                                ' makes Font throw, and that frame is skipped by the Catch.
-                                Do While fS >= builtImage.Width * 0.95
+                                ' textWidth starts high to force at least one measurement. Size
+                                ' drops by 10 after each measurement, so the word is drawn 10
+                                ' above, at the last size measured, the largest that fits. A size
+                                ' that reaches 0 makes Font throw, and that frame is skipped by
+                                ' the Catch.
+                                Do While textWidth >= builtImage.Width * 0.95
                                     Using measureFont As New Font(fontName, size)
-                                        fS = gr.MeasureString(buildText(textIndex), measureFont, 10000, centeredString).Width
+                                        textWidth = gr.MeasureString(buildText(textIndex), measureFont, 10000, centeredString).Width
                                     End Using
                                     size = size - 10
                                 Loop
@@ -628,7 +629,7 @@ Partial Public Class Canvas
             ' so the bytes copy over unchanged. Premultiplied, its colour is the picture over
             ' black. Mono's GDI+ draws it straight into the pinned buffer, where it keeps
             ' 32bppArgb in a buffer of its own until the bitmap is locked.
-            Dim OPF As Imaging.PixelFormat = Imaging.PixelFormat.Format32bppPArgb
+            Dim framePixelFormat As Imaging.PixelFormat = Imaging.PixelFormat.Format32bppPArgb
             ' VB array bounds are inclusive, so each buffer holds height * rowbytes + 1 bytes.
             Dim localBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
             Dim tBytes(theFrame.GetHeight * theFrame.GetRowBytes) As Byte
@@ -641,14 +642,14 @@ Partial Public Class Canvas
 
             ptrBitmap = handle.AddrOfPinnedObject()
             ptrBits = bitsHandle.AddrOfPinnedObject()
-            Dim testBitmap As Bitmap = New System.Drawing.Bitmap(oWidth, oHeight, oRowbytes, OPF, ptrBitmap)
-            Dim tr As Graphics = Graphics.FromImage(testBitmap)
-            tr.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            tr.DrawImage(builtImage, New Rectangle(0, 0, 720, 486))
+            Dim frameBitmap As Bitmap = New System.Drawing.Bitmap(oWidth, oHeight, oRowbytes, framePixelFormat, ptrBitmap)
+            Dim frameGraphics As Graphics = Graphics.FromImage(frameBitmap)
+            frameGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+            frameGraphics.DrawImage(builtImage, New Rectangle(0, 0, 720, 486))
             theFrame.GetBytes(ptrBits)
             Marshal.Copy(localBytes, 0, ptrBits, tBytes.Length - 1)
-            tr.Dispose()
-            testBitmap.Dispose()
+            frameGraphics.Dispose()
+            frameBitmap.Dispose()
             handle.Free()
             bitsHandle.Free()
         End SyncLock
