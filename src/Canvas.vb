@@ -103,8 +103,7 @@ Partial Public Class Canvas
             OpenDmx.Initialize()
             OpenDmx.Init_All()
             ' Sends all zeros once so the lights start dark.
-            Dim index As Int32 = 0
-            OpenDmx.Set_DMX(index, dmx)
+            OpenDmx.Set_DMX(0, dmx)
 
         Catch ex As Exception
             MsgBox("DMX Output failed. Make sure the driver is properly installed")
@@ -203,10 +202,8 @@ Partial Public Class Canvas
                             Case "Layer"
                                 If Not value.Contains("\") Then value = App_Path() & value
                                 If My.Computer.FileSystem.FileExists(value) Then
-                                    Dim thisImage As New List(Of imageData)
-                                    thisImage = analyzeImage(New Bitmap(value))
                                     ' Each Layer line appends one analysed image, in file order.
-                                    imagePoints.Add(thisImage)
+                                    imagePoints.Add(analyzeImage(New Bitmap(value)))
                                 Else
                                     MsgBox("Image layer " & value & " does not exist")
                                     Dispose()
@@ -264,8 +261,7 @@ Partial Public Class Canvas
                         dmx(dmxOutputD) = 255
                 End Select
             End SyncLock
-            Dim index As Integer = 0
-            OpenDmx.Set_DMX(index, dmx)
+            OpenDmx.Set_DMX(0, dmx)
             If section = 0 Then
                 If midiNote = midiAdvancementTrigger Then
                     If useTextMode Then section = 1 Else section = 2
@@ -359,8 +355,7 @@ Partial Public Class Canvas
                         dmx(dmxOutputD) = CByte(255 * preHeat)
                     End If
                 End SyncLock
-                Dim index As Integer = 0
-                OpenDmx.Set_DMX(index, dmx)
+                OpenDmx.Set_DMX(0, dmx)
             Catch
             End Try
             ' Canvas_Disposed cancels the worker when it closes the DMX output.
@@ -372,9 +367,9 @@ Partial Public Class Canvas
         Dim count As Int32 = 100
         If decklinkOutput Then
             Try
-                Dim deckLink As CDeckLinkIterator = New CDeckLinkIterator
+                Dim deckLinkIterator As New CDeckLinkIterator
                 Dim tmpDevice As IDeckLink = Nothing
-                deckLink.Next(tmpDevice)
+                deckLinkIterator.Next(tmpDevice)
                 InitDecklinkOutput(tmpDevice)
             Catch
                 ' Without a card there is no output to update each frame.
@@ -636,13 +631,10 @@ Partial Public Class Canvas
             ' The buffer is pinned so the Bitmap below can wrap its address. Both handles must be
             ' freed before leaving, after the Bitmap and its Graphics are disposed.
             Dim handle As GCHandle = GCHandle.Alloc(localBytes, GCHandleType.Pinned)
-            Dim ptrBitmap As IntPtr = New IntPtr
             Dim bitsHandle As GCHandle = GCHandle.Alloc(tBytes, GCHandleType.Pinned)
-            Dim ptrBits As IntPtr = New IntPtr
-
-            ptrBitmap = handle.AddrOfPinnedObject()
-            ptrBits = bitsHandle.AddrOfPinnedObject()
-            Dim frameBitmap As Bitmap = New System.Drawing.Bitmap(oWidth, oHeight, oRowbytes, framePixelFormat, ptrBitmap)
+            Dim ptrBitmap As IntPtr = handle.AddrOfPinnedObject()
+            Dim ptrBits As IntPtr = bitsHandle.AddrOfPinnedObject()
+            Dim frameBitmap As New Bitmap(oWidth, oHeight, oRowbytes, framePixelFormat, ptrBitmap)
             Dim frameGraphics As Graphics = Graphics.FromImage(frameBitmap)
             frameGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             frameGraphics.DrawImage(builtImage, New Rectangle(0, 0, 720, 486))
