@@ -637,7 +637,7 @@ Partial Public Class Canvas
             Dim frameBitmap As New Bitmap(oWidth, oHeight, oRowbytes, framePixelFormat, ptrBitmap)
             Dim frameGraphics As Graphics = Graphics.FromImage(frameBitmap)
             frameGraphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            frameGraphics.DrawImage(builtImage, New Rectangle(0, 0, 720, 486))
+            frameGraphics.DrawImage(builtImage, New Rectangle(0, 0, oWidth, oHeight))
             theFrame.GetBytes(ptrBits)
             Marshal.Copy(localBytes, 0, ptrBits, tBytes.Length - 1)
             frameGraphics.Dispose()
